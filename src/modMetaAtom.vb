@@ -484,9 +484,10 @@ Module modMetaAtom
         udta_atoms(3).atom_position = 0
         ReDim udta_atoms(3).atom_data(-1)
 
-        udta_element = 4
+        udta_element = 3
         If Not String.IsNullOrEmpty(strArtist) Then
             temparr = CodePageUTF8.GetBytes(strArtist)
+            udta_element += 1
             InitAtom(udta_atoms, udta_element, "©ART", 24 + temparr.Length)
             udta_element += 1
 
