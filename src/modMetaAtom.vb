@@ -425,7 +425,7 @@ Module modMetaAtom
             End If
 
             Select Case UCase(CStr(KnownAtoms(curAtomDef).container_state))
-                Case CStr(CHILD_ATOM)
+                Case CStr(CHILD_ATOM), CStr(UNKNOWN_ATOM_TYPE)
                     origF.Seek(moovLen - AtomHeaderLength, SeekOrigin.Current)
                 Case CStr(PARENT_ATOM)
                     If KnownAtoms(curAtomDef).box_type = VERSIONED_ATOM Then
