@@ -666,7 +666,7 @@ Module modMetaAtom
             header_tags.WriteByte(0)
             header_tags.WriteByte(0)
             header_tags.WriteByte(0)
-            temparr = CodePageUTF8.GetBytes(strArtist)
+            temparr = CodePage1252.GetBytes(strArtist)
             header_tags.Write(temparr, 0, temparr.Length)
         End If
 
@@ -678,7 +678,7 @@ Module modMetaAtom
             header_tags.WriteByte(0)
             header_tags.WriteByte(0)
             header_tags.WriteByte(0)
-            temparr = CodePageUTF8.GetBytes(strTitle)
+            temparr = CodePage1252.GetBytes(strTitle)
             header_tags.Write(temparr, 0, temparr.Length)
         End If
 
@@ -690,7 +690,7 @@ Module modMetaAtom
             header_tags.WriteByte(0)
             header_tags.WriteByte(0)
             header_tags.WriteByte(0)
-            temparr = CodePageUTF8.GetBytes(strAlbum)
+            temparr = CodePage1252.GetBytes(strAlbum)
             header_tags.Write(temparr, 0, temparr.Length)
         End If
 
@@ -702,7 +702,7 @@ Module modMetaAtom
             header_tags.WriteByte(0)
             header_tags.WriteByte(0)
             header_tags.WriteByte(0)
-            temparr = CodePageUTF8.GetBytes(strGenre)
+            temparr = CodePage1252.GetBytes(strGenre)
             header_tags.Write(temparr, 0, temparr.Length)
             Dim genre_number As Integer = 0
             genre_number = GetGenreNum(strGenre)
