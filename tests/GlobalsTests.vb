@@ -1,6 +1,3 @@
-Imports System.IO
-Imports Xunit
-
 Public Class GlobalsTests
     <Fact>
     Public Sub RemoveBadChars_DropsWhatAFileNameCannotHoldAndDotsAndUnderscores()

@@ -1,7 +1,3 @@
-Imports System.IO
-Imports System.Text
-Imports Xunit
-
 Public Class MetaAtomTests
     Private ReadOnly Dir As String = Directory.CreateDirectory(Path.Combine(Path.GetTempPath(), Path.GetRandomFileName())).FullName
 
