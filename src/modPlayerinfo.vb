@@ -144,6 +144,7 @@ Module modPlayerInfo
 
                     'here we should add an entry for the genre
                     ' and notes for the name if we need it...
+                    ReDim Preserve player_genres(num_genres_loaded + 1)
                     player_genres(num_genres_loaded).player = sPlayerID
                     player_genres(num_genres_loaded).genre = sGenre
                     player_genres(num_genres_loaded).stations = sStationIDs.Split(",")
