@@ -108,6 +108,7 @@ Module modPlayerInfo
                 Dat(i) = oResponse.ReadLine
                 i += 1
             End While
+            resp.Close()
             Dim j, k As Int32
             Dim sGenre, sStationIDs, sStationList As String
 
