@@ -1,3 +1,6 @@
+' Console output and the modules' lists are shared, so the tests run one at a time.
+<Assembly: CollectionBehavior(DisableTestParallelization:=True)>
+
 Public Class PlayerInfoTests
     ' The stand-in server answers for the stations server and the player pages through the proxy.
     Shared Sub New()
@@ -20,19 +23,37 @@ Public Class PlayerInfoTests
     End Sub
 
     <Fact>
-    Public Sub LoadPlayerInfo_OLD_ThenGetStationNameAndGetGenre_OLDSearchTheLoadedPlayers()
+    Public Sub LoadPlayerInfo_OLD_OfThreePlayers_ThenGetStationNameAndGetGenre_OLDSearchThem()
         Assert.False(LoadPlayerInfo_OLD("NAPSTER"))
         Assert.True(LoadPlayerInfo_OLD("AOL"))
         Assert.True(LoadPlayerInfo_OLD("YAHOO"))
+        Assert.True(LoadPlayerInfo_OLD("CBS"))
 
         Assert.Equal("Alt Rock & Indie", GetStationName("AOL", "altrock128"))
         Assert.Equal("Today's Country", GetStationName("YAHOO", "todayscountry"))
         Assert.Equal("Eclectic", GetGenre_OLD("AOL", "eclectic23kmono"))
         Assert.Equal("Jazz", GetGenre_OLD("YAHOO", "jazzclassics"))
+        Assert.Equal("Talk", GetGenre_OLD("CBS", "sportstalk"))
         ' genres in genre_exclude are skipped
-        Assert.Null(GetStationName("AOL", "top10aol"))
+        Assert.Null(GetStationName("CBS", "cbsnews"))
         Assert.Null(GetGenre_OLD("YAHOO", "newthisweek"))
         Assert.Null(GetStationName("YAHOO", "classicrock128"))
         Assert.Null(GetGenre_OLD("AOL", "nosuchstation"))
+    End Sub
+
+    <Fact>
+    Public Sub Example_TagsOneRecordedSongWithItsStationsGenre()
+        Dim song = Path.GetTempFileName() & ".mp3", tagged = Path.GetTempFileName() & ".mp3"
+        IO.File.WriteAllBytes(song, {&HFF, &HFB, &H90, &H64})
+        Dim output As New StringWriter
+        Dim console = System.Console.Out
+        System.Console.SetOut(output)
+        Try
+            Example.Program.Main({song, tagged, "YAHOO", "todayscountry", "Artist", "Album", "Title"})
+        Finally
+            System.Console.SetOut(console)
+        End Try
+        Assert.Matches("Product key: \w{12}\s+This copy is a trial\s+Genre: Country\s+Station: Today's Country\s+Song saved as MP3", output.ToString())
+        Assert.Contains("TCON" & vbNullChar & vbNullChar & vbNullChar & Chr(8), Encoding.ASCII.GetString(IO.File.ReadAllBytes(tagged)))
     End Sub
 End Class
