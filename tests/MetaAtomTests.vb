@@ -15,14 +15,13 @@ Public Class MetaAtomTests
         Dim mvhd = Box("mvhd", New Byte(99) {})
         Dim sgpd = Box("sgpd", {1, 0, 0, 0}, Encoding.ASCII.GetBytes("roll"), Int(2), Int(1), {&HFF, &HFF})
         Dim sbgp = Box("sbgp", Int(0), Encoding.ASCII.GetBytes("roll"), Int(1), Int(2), Int(1))
-        Dim stbl As Func(Of Integer, Byte()) = Function(offset) Box("stbl", Box("stco", Int(0), Int(2), Int(offset), Int(offset + 4)), sgpd, sbgp)
-        Dim moovLength = Box("moov", mvhd, Box("trak", Box("mdia", Box("minf", stbl(0))))).Length
+        Dim moov As Func(Of Integer, Byte()) = Function(offset) Box("moov", mvhd, Box("trak", Box("mdia", Box("minf", _
+            Box("stbl", Box("stco", Int(0), Int(2), Int(offset), Int(offset + 4)), sgpd, sbgp)))))
         Dim ftyp = Box("ftyp", Encoding.ASCII.GetBytes("M4A "), Int(0))
-        Dim first = ftyp.Length + moovLength + 8
+        Dim first = ftyp.Length + moov(0).Length + 8
         chunks = {first, first + 4}
         Dim file = Path.Combine(Dir, "song.m4a")
-        IO.File.WriteAllBytes(file, ftyp.Concat(Box("moov", mvhd, Box("trak", Box("mdia", Box("minf", stbl(first)))))) _
-                                        .Concat(Box("mdat", Encoding.ASCII.GetBytes("AAAABBBB"))).ToArray())
+        IO.File.WriteAllBytes(file, ftyp.Concat(moov(first)).Concat(Box("mdat", Encoding.ASCII.GetBytes("AAAABBBB"))).ToArray())
         Return file
     End Function
 
