@@ -23,7 +23,7 @@ Module modPlayerInfo
     Dim genre_exclude As String = "AOL Radio Top 10,What's New,AOL Radio,CBS Radio,Yahoo! Exclusives,Yahoo! Music"
     Public players_loaded As Boolean
     Public num_genres_loaded As Int32 = 0
-    Public player_genres() As PlayerGenre
+    Public player_genres(0) As PlayerGenre
     Public stations() As Station_Structure
 
     ''' <summary>
