@@ -96,7 +96,7 @@ Module modGlobals
             myFileStream.Read(byteNewLine, 0, 1)
 
             ' Each byte becomes one character; the scan stops at a line feed or at the file's
-            ' second byte.
+            ' first byte, which belongs to the line when it isn't a line feed.
             Do While Not ChrW(byteNewLine(0)) = vbLf And myFileStream.Position > 1
 
                 strNewLine = strNewLine & ChrW(byteNewLine(0))
@@ -107,6 +107,7 @@ Module modGlobals
                 myFileStream.Read(byteNewLine, 0, 1)
 
             Loop
+            If Not ChrW(byteNewLine(0)) = vbLf Then strNewLine = strNewLine & ChrW(byteNewLine(0))
 
             lngMovedBy = myFileStream.Position
 

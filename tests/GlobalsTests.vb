@@ -19,6 +19,7 @@ Public Class GlobalsTests
         Using stream As New FileStream(file, FileMode.Open)
             Assert.Equal("third", GetNextLineReversed(stream, stream.Length))
             Assert.Equal("second", GetNextLineReversed(stream, stream.Position - 1))
+            Assert.Equal("first", GetNextLineReversed(stream, stream.Position - 1))
             Assert.Equal("eof", GetNextLineReversed(stream, 0))
         End Using
     End Sub
