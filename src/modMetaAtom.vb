@@ -347,10 +347,10 @@ Module modMetaAtom
 
         firstAtomData = ConvertIntToArray(100)
 
-        f.Close()
-
         firstAtomName = ReadString(CType(f, FileStream), 10)
         firstAtomName = ReadString1252(CType(f, FileStream), 10)
+
+        f.Close()
     End Sub
 
     Function GetAtomDef(sAtom As String) As Integer
@@ -387,7 +387,7 @@ Module modMetaAtom
         atoms_to_alter = stco.Split(".".ToCharArray)
         Dim currentAtom(20) As AtomicInfo
         Dim currentAtomElement As Integer = 0
-        Dim stcoPosition As UInteger
+        Dim stcoPositions As New List(Of UInteger)
         Dim moovPosition As UInteger
         Dim moovLen As UInteger
         Dim strCurrentAtom As String
@@ -421,7 +421,7 @@ Module modMetaAtom
             curAtomDef = GetAtomDef(strCurrentAtom)
 
             If strCurrentAtom = "stco" Then
-                stcoPosition = moovPosition
+                stcoPositions.Add(moovPosition)
             End If
 
             Select Case UCase(CStr(KnownAtoms(curAtomDef).container_state))
@@ -596,9 +596,10 @@ Module modMetaAtom
         Next
 
         Dim bProcessed As Boolean = False
+        Dim newF As Stream = Nothing
 
         Try
-            Dim newF As Stream = New FileStream(strNewFile, FileMode.CreateNew)
+            newF = New FileStream(strNewFile, FileMode.CreateNew)
             Dim udta_len As UInteger = udta_atoms(0).atom_length
 
             For a As Integer = 0 To currentAtomElement - 1
@@ -614,19 +615,21 @@ Module modMetaAtom
 
                     udta_bytes = New MemoryStream(currentAtom(a).atom_data.Length)
                     udta_bytes.Write(currentAtom(a).atom_data, 0, currentAtom(a).atom_data.Length)
-                    udta_bytes.Seek((stcoPosition - currentAtom(a).atom_position) + 12, SeekOrigin.Begin)
-                    Dim stco_count As UInteger = ReadUInt32Mem(CType(udta_bytes, Stream))
-                    Dim iLoc As UInteger
+                    For Each stcoPosition As UInteger In stcoPositions
+                        udta_bytes.Seek((stcoPosition - currentAtom(a).atom_position) + 12, SeekOrigin.Begin)
+                        Dim stco_count As UInteger = ReadUInt32Mem(CType(udta_bytes, Stream))
+                        Dim iLoc As UInteger
 
-                    For n As UInteger = 1 To stco_count
-                        iLoc = ReadUInt32Mem(udta_bytes)
+                        For n As UInteger = 1 To stco_count
+                            iLoc = ReadUInt32Mem(udta_bytes)
 
-                        If iLoc > currentAtom(a).atom_position Then
-                            iLoc += udta_len
-                            temparr = ConvertIntToArray(iLoc)
-                            udta_bytes.Position = udta_bytes.Position - 4
-                            udta_bytes.Write(temparr, 0, temparr.Length)
-                        End If
+                            If iLoc > currentAtom(a).atom_position Then
+                                iLoc += udta_len
+                                temparr = ConvertIntToArray(iLoc)
+                                udta_bytes.Position = udta_bytes.Position - 4
+                                udta_bytes.Write(temparr, 0, temparr.Length)
+                            End If
+                        Next
                     Next
 
                     currentAtom(a).atom_data = udta_bytes.ToArray()
@@ -645,6 +648,7 @@ Module modMetaAtom
             Next
             newF.Close()
         Catch ex As Exception
+            If newF IsNot Nothing Then newF.Close()
             Return ex.Message.ToString()
         End Try
         UpdateTags = "Song saved"

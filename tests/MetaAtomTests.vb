@@ -10,13 +10,15 @@ Public Class MetaAtomTests
         Return Int(body.Length + 8).Concat(Encoding.ASCII.GetBytes(name)).Concat(body).ToArray()
     End Function
 
-    ' An AAC song as today's encoders lay it out: moov before mdat, and sgpd and sbgp after stco.
+    ' An AAC song as today's encoders lay it out: moov before mdat, and sgpd and sbgp after stco;
+    ' it has two tracks, each with a chunk.
     Private Function BuildSong(ByRef chunks As Integer()) As String
         Dim mvhd = Box("mvhd", New Byte(99) {})
         Dim sgpd = Box("sgpd", {1, 0, 0, 0}, Encoding.ASCII.GetBytes("roll"), Int(2), Int(1), {&HFF, &HFF})
         Dim sbgp = Box("sbgp", Int(0), Encoding.ASCII.GetBytes("roll"), Int(1), Int(2), Int(1))
-        Dim moov As Func(Of Integer, Byte()) = Function(offset) Box("moov", mvhd, Box("trak", Box("mdia", Box("minf", _
-            Box("stbl", Box("stco", Int(0), Int(2), Int(offset), Int(offset + 4)), sgpd, sbgp)))))
+        Dim trak As Func(Of Integer, Byte()) = Function(offset) Box("trak", Box("mdia", Box("minf", _
+            Box("stbl", Box("stco", Int(0), Int(1), Int(offset)), sgpd, sbgp))))
+        Dim moov As Func(Of Integer, Byte()) = Function(offset) Box("moov", mvhd, trak(offset), trak(offset + 4))
         Dim ftyp = Box("ftyp", Encoding.ASCII.GetBytes("M4A "), Int(0))
         Dim first = ftyp.Length + moov(0).Length + 8
         chunks = {first, first + 4}
@@ -76,11 +78,12 @@ Public Class MetaAtomTests
         Assert.Equal("Radio One", Text(after, "©cmt"))
         Assert.Equal(Tuple.Create(0, New Byte() {0, 18}), Item(after, "gnre"))
         Assert.Equal(Tuple.Create(13, IO.File.ReadAllBytes(cover)), Item(after, "covr"))
-        Dim stco = Find(after, "moov/trak/mdia/minf/stbl/stco")
+        Dim trak = Find(after, "trak", moov + 8, udta)
         For n = 0 To 1
-            Dim moved = Size(after, stco + 16 + 4 * n)
+            Dim moved = Size(after, Find(after, "mdia/minf/stbl/stco", trak + 8, trak + Size(after, trak)) + 16)
             Assert.Equal(chunks(n) + Size(after, udta), moved)
             Assert.Equal(before.Skip(chunks(n)).Take(4), after.Skip(moved).Take(4))
+            trak += Size(after, trak)
         Next
     End Sub
 
@@ -116,6 +119,12 @@ Public Class MetaAtomTests
         Dim result = UpdateTags(BuildSong(chunks), tagged, "A", "B", "C", "Rock", "S")
         Assert.Contains(tagged, result)
         Assert.Equal("taken", IO.File.ReadAllText(tagged))
+    End Sub
+
+    <Fact>
+    Public Sub ScanAtoms_ReadsTheSongBeforeClosingIt()
+        Dim chunks As Integer() = Nothing
+        ScanAtoms(BuildSong(chunks))
     End Sub
 
     <Fact>
