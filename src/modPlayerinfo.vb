@@ -23,7 +23,7 @@ Module modPlayerInfo
     Dim genre_exclude As String = "AOL Radio Top 10,What's New,AOL Radio,CBS Radio,Yahoo! Exclusives,Yahoo! Music"
     Public players_loaded As Boolean
     Public num_genres_loaded As Int32 = 0
-    Public player_genres(0) As PlayerGenre
+    Public player_genres() As PlayerGenre
     Public stations() As Station_Structure
 
     ''' <summary>
@@ -78,8 +78,9 @@ Module modPlayerInfo
     End Function
 
     ''' <summary>
-    ''' Reads the player page line by line into Dat, which holds up to 2001 lines. A genre is
-    ''' recognised from a "subgenreIds" line with "case" two lines above it.
+    ''' Reads the player page line by line into Dat, which grows to hold them all. A genre is
+    ''' recognised from a "subgenreIds" line with "case" two lines above it. Returns False when
+    ''' the page can't be loaded or read.
     ''' </summary>
     Function LoadPlayerInfo_OLD(ByVal sPlayerID As String) As Boolean
         'in : sPlayerID <- AOL | YAHOO | CBS or maybe AUDIO GALAXY?
@@ -105,6 +106,7 @@ Module modPlayerInfo
             Dim resp As System.Net.HttpWebResponse = req.GetResponse()
             Dim oResponse As System.IO.StreamReader = New System.IO.StreamReader(resp.GetResponseStream)
             While oResponse.EndOfStream = False
+                If i > UBound(Dat) Then ReDim Preserve Dat(2 * i)
                 Dat(i) = oResponse.ReadLine
                 i += 1
             End While
@@ -112,7 +114,7 @@ Module modPlayerInfo
             Dim j, k As Int32
             Dim sGenre, sStationIDs, sStationList As String
 
-            For j = 0 To i
+            For j = 0 To i - 1
 
                 'this is where we get our stations ID lists.
                 If Dat(j).Contains("subgenreIds") AndAlso Dat(j - 2).Contains("case") Then
@@ -141,11 +143,14 @@ Module modPlayerInfo
                         sStationList = sStationList.Replace("&amp;", "&")
                         sStationList = sStationList.Replace("'", "")
                         sStationList = sStationList.Replace("&apos;", "'")
+                    Else
+                        'no names on the page: an empty one for each station
+                        sStationList = New String(","c, sStationIDs.Split(",").Length - 1)
                     End If
 
                     'here we should add an entry for the genre
                     ' and notes for the name if we need it...
-                    ReDim Preserve player_genres(num_genres_loaded + 1)
+                    ReDim Preserve player_genres(num_genres_loaded)
                     player_genres(num_genres_loaded).player = sPlayerID
                     player_genres(num_genres_loaded).genre = sGenre
                     player_genres(num_genres_loaded).stations = sStationIDs.Split(",")
@@ -157,6 +162,7 @@ Module modPlayerInfo
             Next
         Catch Ex As Exception
             res = "ERROR! " & Ex.Message.ToString
+            Return False
         End Try
 
         Dat = Nothing
@@ -195,7 +201,7 @@ Module modPlayerInfo
         GetGenre_OLD = Nothing
 
         'cycle through the player genres to search for our genre/stationid
-        For i = 0 To num_genres_loaded
+        For i = 0 To num_genres_loaded - 1
             If player_genres(i).player = sPlayer Then
                 For Each sID In player_genres(i).stations
                     If sID = sStationID Then
@@ -223,7 +229,7 @@ Module modPlayerInfo
         GetStationName = Nothing
 
         'cycle through the player genres to search for our genre/stationid
-        For i = 0 To num_genres_loaded
+        For i = 0 To num_genres_loaded - 1
             If player_genres(i).player = sPlayer Then
                 ii = 0
                 For Each sID In player_genres(i).stations

@@ -27,13 +27,26 @@ Public Class PlayerInfoTests
         Assert.False(LoadPlayerInfo_OLD("NAPSTER"))
         Assert.True(LoadPlayerInfo_OLD("AOL"))
         Assert.True(LoadPlayerInfo_OLD("YAHOO"))
-        Assert.True(LoadPlayerInfo_OLD("CBS"))
+        ' a missing page is a failed load; a page longer than Dat's first 2001 lines loads whole
+        Dim page = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "data", "player", "playitplayer.html")
+        Dim shipped = IO.File.ReadAllText(page)
+        Try
+            IO.File.Delete(page)
+            Assert.False(LoadPlayerInfo_OLD("CBS"))
+            IO.File.WriteAllText(page, New String(CChar(vbLf), 2001) & shipped)
+            Assert.True(LoadPlayerInfo_OLD("CBS"))
+        Finally
+            IO.File.WriteAllText(page, shipped)
+        End Try
 
         Assert.Equal("Alt Rock & Indie", GetStationName("AOL", "altrock128"))
         Assert.Equal("Today's Country", GetStationName("YAHOO", "todayscountry"))
         Assert.Equal("Eclectic", GetGenre_OLD("AOL", "eclectic23kmono"))
         Assert.Equal("Jazz", GetGenre_OLD("YAHOO", "jazzclassics"))
         Assert.Equal("Talk", GetGenre_OLD("CBS", "sportstalk"))
+        ' a genre whose page gives no names has an empty one for each station
+        Assert.Equal("", GetStationName("CBS", "newsradio"))
+        Assert.Equal("News", GetGenre_OLD("CBS", "traffic"))
         ' genres in genre_exclude are skipped
         Assert.Null(GetStationName("CBS", "cbsnews"))
         Assert.Null(GetGenre_OLD("YAHOO", "newthisweek"))
