@@ -330,7 +330,7 @@ Module modMetaAtom
         Dim firstAtomPos As UInteger
         Dim firstAtomType As String
         Dim firstAtomData() As Byte
-        Dim f As System.IO.Stream
+        Dim f As FileStream
         Dim FL As UInteger
         Dim ifi As FileInfo
 
@@ -340,15 +340,15 @@ Module modMetaAtom
         f.Position = 0
 
         f.Seek(61422, SeekOrigin.Begin)
-        firstAtomPos = ReadUInt32(CType(f, FileStream))
-        firstAtomType = ReadString1252(CType(f, FileStream), 4)
-        firstAtomData = ReadBytes(CType(f, FileStream), 8)
-        firstAtomLen = ReadUInt16(CType(f, FileStream))
+        firstAtomPos = ReadUInt32(f)
+        firstAtomType = ReadString1252(f, 4)
+        firstAtomData = ReadBytes(f, 8)
+        firstAtomLen = ReadUInt16(f)
 
         firstAtomData = ConvertIntToArray(100)
 
-        firstAtomName = ReadString(CType(f, FileStream), 10)
-        firstAtomName = ReadString1252(CType(f, FileStream), 10)
+        firstAtomName = ReadString(f, 10)
+        firstAtomName = ReadString1252(f, 10)
 
         f.Close()
     End Sub
@@ -381,15 +381,12 @@ Module modMetaAtom
         End If
         Dim ifi As FileInfo
         ifi = New FileInfo(strTempFile)
-        Dim origF As Stream = ifi.OpenRead()    '- original file
-        Dim atoms_to_alter() As String
-        Dim stco As String = "moov.trak.mdia.minf.stbl.stco"
-        atoms_to_alter = stco.Split(".".ToCharArray)
+        Dim origF As FileStream = ifi.OpenRead()    '- original file
         Dim currentAtom(20) As AtomicInfo
         Dim currentAtomElement As Integer = 0
         Dim stcoPositions As New List(Of UInteger)
-        Dim moovPosition As UInteger
-        Dim moovLen As UInteger
+        Dim atomPosition As UInteger
+        Dim atomLen As UInteger
         Dim strCurrentAtom As String
         Dim curAtomDef As UInteger
 
@@ -400,43 +397,43 @@ Module modMetaAtom
                 ReDim Preserve currentAtom(currentAtom.Length * 2 - 1)
             End If
             currentAtom(currentAtomElement).atom_position = CUInt(origF.Position)
-            currentAtom(currentAtomElement).atom_length = ReadUInt32(CType(origF, FileStream))
-            currentAtom(currentAtomElement).atom_name = ReadString1252(CType(origF, FileStream), 4)
+            currentAtom(currentAtomElement).atom_length = ReadUInt32(origF)
+            currentAtom(currentAtomElement).atom_name = ReadString1252(origF, 4)
             If currentAtom(currentAtomElement).atom_length < AtomHeaderLength OrElse _
                currentAtom(currentAtomElement).atom_length > origF.Length - currentAtom(currentAtomElement).atom_position Then
                 origF.Close()
                 Return UpdateTags
             End If
             origF.Position = origF.Position - 8
-            currentAtom(currentAtomElement).atom_data = ReadBytes(CType(origF, FileStream), currentAtom(currentAtomElement).atom_length)
+            currentAtom(currentAtomElement).atom_data = ReadBytes(origF, currentAtom(currentAtomElement).atom_length)
             currentAtomElement += 1
         Loop
         ReDim Preserve currentAtom(currentAtomElement - 1)
         origF.Position = 0
 
         Do While origF.Position < origF.Length
-            moovPosition = CUInt(origF.Position)
-            moovLen = ReadUInt32(CType(origF, FileStream))
-            strCurrentAtom = ReadString1252(CType(origF, FileStream), 4)
+            atomPosition = CUInt(origF.Position)
+            atomLen = ReadUInt32(origF)
+            strCurrentAtom = ReadString1252(origF, 4)
             curAtomDef = GetAtomDef(strCurrentAtom)
 
             If strCurrentAtom = "stco" Then
-                stcoPositions.Add(moovPosition)
+                stcoPositions.Add(atomPosition)
             End If
 
-            Select Case UCase(CStr(KnownAtoms(curAtomDef).container_state))
-                Case CStr(CHILD_ATOM), CStr(UNKNOWN_ATOM_TYPE)
-                    origF.Seek(moovLen - AtomHeaderLength, SeekOrigin.Current)
-                Case CStr(PARENT_ATOM)
+            Select Case KnownAtoms(curAtomDef).container_state
+                Case CHILD_ATOM, UNKNOWN_ATOM_TYPE
+                    origF.Seek(atomLen - AtomHeaderLength, SeekOrigin.Current)
+                Case PARENT_ATOM
                     If KnownAtoms(curAtomDef).box_type = VERSIONED_ATOM Then
-                        origF.Seek(CInt(AtomHeaderLength), SeekOrigin.Current)
+                        origF.Seek(AtomHeaderLength, SeekOrigin.Current)
                     End If
-                Case CStr(DUAL_STATE_ATOM)
+                Case DUAL_STATE_ATOM
                     If KnownAtoms(curAtomDef).known_atom_name = "meta" Then
                         'we want to load the sub atoms of meta so we can add our sub-atoms
                         origF.Seek(4, SeekOrigin.Current)
                     Else
-                        origF.Seek(moovLen - AtomHeaderLength, SeekOrigin.Current)
+                        origF.Seek(atomLen - AtomHeaderLength, SeekOrigin.Current)
                     End If
             End Select
         Loop
@@ -480,7 +477,7 @@ Module modMetaAtom
         udta_bytes.Dispose()
 
         udta_atoms(3).atom_name = "ilst"
-        udta_atoms(3).atom_length = 8
+        udta_atoms(3).atom_length = AtomHeaderLength
         udta_atoms(3).atom_position = 0
         ReDim udta_atoms(3).atom_data(-1)
 
@@ -491,7 +488,7 @@ Module modMetaAtom
             InitAtom(udta_atoms, udta_element, "©ART", 24 + temparr.Length)
             udta_element += 1
 
-            InitMetaDataAtom(udta_atoms, udta_element, temparr, 1)
+            InitMetaDataAtom(udta_atoms, udta_element, temparr, AtomFlags_Data_Text)
         End If
 
         If Not String.IsNullOrEmpty(strTitle) Then
@@ -500,7 +497,7 @@ Module modMetaAtom
             InitAtom(udta_atoms, udta_element, "©nam", 24 + temparr.Length)
             udta_element += 1
 
-            InitMetaDataAtom(udta_atoms, udta_element, temparr, 1)
+            InitMetaDataAtom(udta_atoms, udta_element, temparr, AtomFlags_Data_Text)
         End If
 
         If Not String.IsNullOrEmpty(strAlbum) Then
@@ -509,7 +506,7 @@ Module modMetaAtom
             InitAtom(udta_atoms, udta_element, "©alb", 24 + temparr.Length)
             udta_element += 1
 
-            InitMetaDataAtom(udta_atoms, udta_element, temparr, 1)
+            InitMetaDataAtom(udta_atoms, udta_element, temparr, AtomFlags_Data_Text)
         End If
 
         If Not String.IsNullOrEmpty(strGenre) Then
@@ -523,13 +520,13 @@ Module modMetaAtom
                 temparr(1) = temparr(3)
                 Array.Resize(temparr, 2)
                 udta_element += 1
-                InitMetaDataAtom(udta_atoms, udta_element, temparr, 0)
+                InitMetaDataAtom(udta_atoms, udta_element, temparr, AtomFlags_Data_Binary)
             Else
                 temparr = CodePageUTF8.GetBytes(strGenre)
                 udta_element += 1
                 InitAtom(udta_atoms, udta_element, "©gen", 24 + temparr.Length)
                 udta_element += 1
-                InitMetaDataAtom(udta_atoms, udta_element, temparr, 1)
+                InitMetaDataAtom(udta_atoms, udta_element, temparr, AtomFlags_Data_Text)
             End If
         End If
 
@@ -538,7 +535,7 @@ Module modMetaAtom
             udta_element += 1
             InitAtom(udta_atoms, udta_element, "©cmt", 24 + temparr.Length)
             udta_element += 1
-            InitMetaDataAtom(udta_atoms, udta_element, temparr, 1)
+            InitMetaDataAtom(udta_atoms, udta_element, temparr, AtomFlags_Data_Text)
         End If
 
         If Not String.IsNullOrEmpty(strCover) Then
@@ -617,7 +614,7 @@ Module modMetaAtom
                     udta_bytes.Write(currentAtom(a).atom_data, 0, currentAtom(a).atom_data.Length)
                     For Each stcoPosition As UInteger In stcoPositions
                         udta_bytes.Seek((stcoPosition - currentAtom(a).atom_position) + 12, SeekOrigin.Begin)
-                        Dim stco_count As UInteger = ReadUInt32Mem(CType(udta_bytes, Stream))
+                        Dim stco_count As UInteger = ReadUInt32Mem(udta_bytes)
                         Dim iLoc As UInteger
 
                         For n As UInteger = 1 To stco_count
@@ -649,7 +646,7 @@ Module modMetaAtom
             newF.Close()
         Catch ex As Exception
             If newF IsNot Nothing Then newF.Close()
-            Return ex.Message.ToString()
+            Return ex.Message
         End Try
         UpdateTags = "Song saved"
     End Function
@@ -782,7 +779,7 @@ Module modMetaAtom
             header_tags.Dispose()
             id3v2.Dispose()
         Catch ex As Exception
-            Return ex.Message.ToString()
+            Return ex.Message
         End Try
         Return "Song saved as MP3"
     End Function
