@@ -77,21 +77,13 @@ Module modGlobals
 
         Try
 
-            Dim reader As New StreamReader(myFileStream, System.Text.Encoding.Default)
-
             Dim strNewLine As String = ""
-            Dim strOrgLine As String = ""
-            Dim chrLineChars(0) As Char
             Dim byteNewLine(0) As Byte
-            Dim lngReadFrom As Long
-            Dim lngMovedBy As Long
-
-            lngReadFrom = lngStartPos
 
             ' A start below 1 means nothing remains before it, so "eof" is returned.
-            If lngReadFrom < 1 Then Return "eof"
+            If lngStartPos < 1 Then Return "eof"
 
-            myFileStream.Position = lngReadFrom - 1
+            myFileStream.Position = lngStartPos - 1
 
             myFileStream.Read(byteNewLine, 0, 1)
 
@@ -109,12 +101,8 @@ Module modGlobals
             Loop
             If Not ChrW(byteNewLine(0)) = vbLf Then strNewLine = strNewLine & ChrW(byteNewLine(0))
 
-            lngMovedBy = myFileStream.Position
-
             ' Characters were collected last to first, so reversing restores line order.
             strNewLine = StrReverse(strNewLine)
-            chrLineChars = "".ToCharArray
-            strOrgLine = ""
 
             Return strNewLine
 
