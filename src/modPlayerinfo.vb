@@ -31,8 +31,6 @@ Module modPlayerInfo
     ''' Errors while parsing the XML reach the caller.
     ''' </summary>
     Function LoadPlayerInfo() As Boolean
-        Dim Dat(2000) As String
-
         Dim arr() As Byte
         Dim cl As New System.Net.WebClient
 
@@ -61,7 +59,7 @@ Module modPlayerInfo
         ' Escapes every ampersand so the parser accepts them. Text that was already escaped, such
         ' as "&amp;", comes back literally as "&amp;".
         xmlstations = xmlstations.Replace("&", "&amp;")
-        'sqllyse the xml file
+        'parse the xml file
         Dim xmlDoc = System.Xml.Linq.XDocument.Parse(xmlstations)
         ' Every station element needs player, genre, station_id and station_desc children. If one
         ' is missing, .Value throws when ToArray runs the query.
@@ -84,10 +82,10 @@ Module modPlayerInfo
     ''' </summary>
     Function LoadPlayerInfo_OLD(ByVal sPlayerID As String) As Boolean
         'in : sPlayerID <- AOL | YAHOO | CBS or maybe AUDIO GALAXY?
-        'out: Nothing, load the info into the arrays
+        'out: True when loaded, with the info loaded into the arrays
         Dim Dat(2000) As String
         Dim i As UInt32
-        Dim res, URI As String
+        Dim URI As String
 
         Select Case UCase(sPlayerID)
             Case "AOL"
@@ -160,8 +158,7 @@ Module modPlayerInfo
                 End If
 
             Next
-        Catch Ex As Exception
-            res = "ERROR! " & Ex.Message.ToString
+        Catch
             Return False
         End Try
 
